@@ -1,6 +1,6 @@
 Imports VB6 = Microsoft.VisualBasic.Compatibility.VB6
 
-Module GlobDef
+Public Module GlobDef
    Public Enum dbColumnType
       dbColumnTypeChar = 1
       dbColumnTypeVarChar = 2

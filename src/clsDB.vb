@@ -67,6 +67,10 @@ Public Class clsDB
         End Get
     End Property
 
+    Public Function Item(ByVal Number As Short) As clsConnection
+        Return Connection(Number)
+    End Function
+
     Public Function OpenConnect() As clsConnection
         OpenConnect = SetConnect(mvarConnectionString)
     End Function
@@ -427,7 +431,7 @@ closeError:
         Dim c As clsCursor
 
         c = Me(1).OpenCursor("select MAX(" & IdFieldName & ") FROM " & TableName, dbCursorType.dbCursorTypeStatic, dbLockType.dbLockTypeReadOnly, 0)
-        If (c.EOF And c.BOF) Then
+        If (c.EOF And c.BOF) OrElse IsDBNull(c(0).Value) Then
             GenerateKeyName = "1"
             c.CloseCursor()
         Else

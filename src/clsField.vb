@@ -7,7 +7,7 @@ Option Explicit On
     ''колонка является ключевой
     Public ReadOnly Property KeyColumn() As Boolean
         Get
-            KeyColumn = (NativeObj.Attributes = 32768)
+            KeyColumn = ((NativeObj.Attributes And 32768) <> 0)
         End Get
     End Property
 
@@ -21,7 +21,7 @@ Option Explicit On
     ''обновляемая?
     Public ReadOnly Property Updatable() As Boolean
         Get
-            Updatable = (NativeObj.Attributes = 4)
+            Updatable = ((NativeObj.Attributes And 4) <> 0)
         End Get
     End Property
 

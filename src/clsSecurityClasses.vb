@@ -196,7 +196,7 @@ err_:
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
-        Dim S$, rs As clsCursor
+        Dim S As String, rs As clsCursor
         S = Test(It)
         If S <> "OK" Then
             Err.Raise(vbObjectError + 1, , S)
@@ -234,7 +234,7 @@ err_:
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
-        Dim S$, rs As clsCursor, Id As Object
+        Dim S As String, rs As clsCursor, Id As Object
         S = TestPrivilege(It)
         If S <> "OK" Then
             Err.Raise(vbObjectError + 1, , S)

@@ -130,13 +130,13 @@ Err_Handler:
         If InUse Then
             strSQLs = "SELECT COUNT(*) AS cnt FROM sys_user WHERE user_name = '" & Replace(UserName, "'", "''") & "'"
             rsCursor = p_db(1).OpenCursor(strSQLs, GlobDef.dbCursorType.dbCursorTypeForwardOnly, GlobDef.dbLockType.dbLockTypeReadOnly, False)
-            check_rights = rsCursor.Item("cnt").Value
+            check_rights = rsCursor("cnt").Value
             rsCursor.CloseCursor()
             If check_rights = 0 Then
 
                 strSQLs = "SELECT Count(*) As cnt FROM sys_user WHERE id = 1 And user_name = 'Inst'"
                 rsCursor = p_db(1).OpenCursor(strSQLs, GlobDef.dbCursorType.dbCursorTypeForwardOnly, GlobDef.dbLockType.dbLockTypeReadOnly, False)
-                If rsCursor.Item("cnt").Value > 0 Then
+                If rsCursor("cnt").Value > 0 Then
                     check_rights = 1
                     UserName = "Inst"
                 End If
@@ -185,7 +185,7 @@ Err_Handler:
         strSQL = "SELECT MAX(id) AS max_id FROM privileges_list"
         rsCursor = p_db(1).OpenCursor(strSQL, GlobDef.dbCursorType.dbCursorTypeStatic, GlobDef.dbLockType.dbLockTypeReadOnly, False)
         If Not rsCursor.BOF Then
-            Privilege.Id = NullToNumeric(rsCursor.Item("max_id").Value) + 1
+            Privilege.Id = NullToNumeric(rsCursor("max_id").Value) + 1
         Else
             Privilege.Id = 1
         End If
@@ -235,7 +235,7 @@ Err_Handler:
         strSQL = "SELECT MAX(id) AS max_id FROM privileges_list"
         rsCursor = p_db(1).OpenCursor(strSQL, GlobDef.dbCursorType.dbCursorTypeStatic, GlobDef.dbLockType.dbLockTypeReadOnly, False)
         If Not rsCursor.BOF Then
-            Privilege.Id = NullToNumeric(rsCursor.Item("max_id").Value) + 1
+            Privilege.Id = NullToNumeric(rsCursor("max_id").Value) + 1
         Else
             Privilege.Id = 1
         End If

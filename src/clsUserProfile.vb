@@ -124,7 +124,7 @@ Public Class clsUserProfile
         End If
 
         ' если группа пользователя - администраторы, то действие разрешено
-        If TypeName(Group) <> "Nothing" AndAlso Group.Status = CStr(secGroupAdministrators) Then
+        If TypeName(Group) <> "Nothing" AndAlso Group.Status = CStr(UserGroupType.secAdministratorGroup) Then
             IsActionPossible = True
         Else
             ' Trimmed so that a name made only of spaces counts as missing.
@@ -158,7 +158,7 @@ Public Class clsUserProfile
                       " AND class_name = '" & Replace(ClassName, "'", "''") & _
                       "' AND base_privilege = " & BasePrivilege & ";"
 
-                RS = p_db.GetDB(dbConnection).OpenCursor(Sql, dbCursorType.dbCursorTypeForwardOnly, dbLockType.dbLockTypeReadOnly, False)
+                RS = p_db(1).OpenCursor(Sql, dbCursorType.dbCursorTypeForwardOnly, dbLockType.dbLockTypeReadOnly, False)
 
                 If (RS.Fields("rec_count").Value > 0) Then
                     IsActionPossible = True
@@ -176,7 +176,7 @@ Public Class clsUserProfile
                               " AND class_name = '" & Replace(ClassName, "'", "''") & _
                               "' AND base_privilege = " & BasePrivilege & ";"
 
-                        RS = p_db.GetDB(dbConnection).OpenCursor(Sql, dbCursorType.dbCursorTypeForwardOnly, dbLockType.dbLockTypeReadOnly, False)
+                        RS = p_db(1).OpenCursor(Sql, dbCursorType.dbCursorTypeForwardOnly, dbLockType.dbLockTypeReadOnly, False)
 
                         If (RS.Fields("rec_count").Value > 0) Then IsActionPossible = True
                         RS.CloseCursor()
@@ -306,7 +306,7 @@ ErrorHandler:
             ' This administrators Status makes IsActionPossible grant every action for the virtual
             ' user.
             p_group = New clsGroup
-            p_group.Status = secGroupAdministrators
+            p_group.Status = UserGroupType.secAdministratorGroup
         End If
 
         ' Whether or not security manager is in use, we have to set the UseCaching property
@@ -414,7 +414,7 @@ ErrorHandler:
         ' Rows of one class arrive together; the loop below depends on that.
         Sql = Sql & " ORDER BY class_name"
 
-        Curs = p_db.GetDB(dbConnection).OpenCursor(Sql, dbCursorType.dbCursorTypeForwardOnly, dbLockType.dbLockTypeReadOnly, False)
+        Curs = p_db(1).OpenCursor(Sql, dbCursorType.dbCursorTypeForwardOnly, dbLockType.dbLockTypeReadOnly, False)
 
         While Curs.EOF = False
 
@@ -489,7 +489,7 @@ ErrorHandler:
         Sql = Sql & " Where (privileges_list.base_privilege <> 5 AND group_rights.id_group= " & User.id_group & ")"
         Sql = Sql & " ORDER BY class_name"
 
-        Curs = p_db.GetDB(dbConnection).OpenCursor(Sql, dbCursorType.dbCursorTypeForwardOnly, dbLockType.dbLockTypeReadOnly, False)
+        Curs = p_db(1).OpenCursor(Sql, dbCursorType.dbCursorTypeForwardOnly, dbLockType.dbLockTypeReadOnly, False)
 
         While Curs.EOF() = False
             class_name = Curs.Fields("class_name").Value
@@ -550,7 +550,7 @@ ErrorHandler:
 
         ' Administrators get the all-objects sign and skip the cache lookup.
         If TypeName(Group) <> "Nothing" Then
-            If Group.Status = CStr(secGroupAdministrators) Then
+            If Group.Status = CStr(UserGroupType.secAdministratorGroup) Then
                 IdsColl = CreateAllIDsCollection(ClassName)
             End If
         End If
