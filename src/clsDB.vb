@@ -112,6 +112,7 @@ Public Class clsDB
         conn.Open(Connection)
         GoTo Connected
 PromptConnect:
+        On Error GoTo -1
         On Error GoTo ConnectError
         conn.Properties("Prompt").Value = 1
         conn.Open(Connection)

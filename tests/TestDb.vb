@@ -1,0 +1,46 @@
+Imports System.Data.Odbc
+
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>The database run.sh makes: its DSN and role come from the environment.</summary>
+Public Module TestDb
+    Public ReadOnly Dsn As String = Environ("DBSERVICES_DSN")
+    Public ReadOnly UserName As String = Environ("DBSERVICES_USER")
+    Public ReadOnly Password As String = Environ("DBSERVICES_PASSWORD")
+
+    Public Function Connect(Optional ByVal User As String = Nothing, Optional ByVal IdDepart As Integer = 0) As DbServicesAdo.clsDB
+        Connect = New DbServicesAdo.clsDB
+        Connect.Initialize(Dsn, If(User, UserName), Password, p_IdDepart:=IdDepart)
+    End Function
+
+    ''' <summary>Runs statements on a connection of its own, outside the library.</summary>
+    Public Sub Sql(ByVal ParamArray Statements() As String)
+        Using Conn As New OdbcConnection("DSN=" & Dsn & ";UID=" & UserName & ";PWD=" & Password)
+            Conn.Open()
+            For Each Statement As String In Statements
+                Using Cmd As New OdbcCommand(Statement, Conn)
+                    Cmd.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+    End Sub
+
+    Public Function Scalar(ByVal Statement As String) As Object
+        Using Conn As New OdbcConnection("DSN=" & Dsn & ";UID=" & UserName & ";PWD=" & Password)
+            Conn.Open()
+            Using Cmd As New OdbcCommand(Statement, Conn)
+                Return Cmd.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>Empties the security tables and registers the test role as an administrator (id 1).</summary>
+    Public Sub ResetSecurity()
+        Sql("DELETE FROM sys_user", "DELETE FROM user_group", "DELETE FROM sys_user_roles", "DELETE FROM user_rights",
+            "DELETE FROM group_rights", "DELETE FROM privileges_list", "DELETE FROM objects_lists",
+            "DELETE FROM classes_list", "DELETE FROM secure_classes",
+            "INSERT INTO user_group VALUES (1, 'Admins', 1)",
+            "INSERT INTO sys_user VALUES (1, '" & UserName & "', 'Test Admin', 1)",
+            "INSERT INTO sys_user_roles VALUES (1, NULL, 1)")
+    End Sub
+End Module
