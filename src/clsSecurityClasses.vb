@@ -208,7 +208,7 @@ On Error GoTo err_
 
         rs = p_db(1).OpenCursor(S, dbCursorType.dbCursorTypeKeyset, dbLockType.dbLockTypeOptimistic, False)
         rs.Edit()
-        It.Id = NullToNumeric(rs!id_class.Value) + 1
+        It.Id = If(rs.EOF, 0, NullToNumeric(rs!id_class.Value)) + 1
         S = "INSERT INTO classes_list (id_class,name,description,table_name, id_field_name, current_id)" & _
             " VALUES (" & It.Id & ",'" & Replace(It.Name, "'", "''") & "','" & Replace(It.Description, "'", "''") & "','" & Replace(It.TableName, "'", "''") & _
             "','" & Replace(It.IdFieldName, "'", "''") & "',Null)"
@@ -245,7 +245,7 @@ On Error GoTo err_
                 "WHERE id_privilege=(SELECT max(id_privilege) FROM privileges_list)"
         rs = p_db(1).OpenCursor(S, dbCursorType.dbCursorTypeKeyset, dbLockType.dbLockTypeOptimistic, False)
         rs.Edit()
-        It.Id = NullToNumeric(rs!id_privilege.Value) + 1
+        It.Id = If(rs.EOF, 0, NullToNumeric(rs!id_privilege.Value)) + 1
         S = "INSERT INTO privileges_list (id_privilege, id_secure, base_privilege, name, access_character)" & _
             " VALUES (" & It.Id & "," & It.IdSecure & "," & It.BasePrivilege & ",'" & Replace(It.Name, "'", "''") & _
                 "'," & It.AccessCharacter & ")"
@@ -479,7 +479,7 @@ On Error GoTo err_
         If TypeName(id_or_name) = "Short" Or TypeName(id_or_name) = "Integer" Or TypeName(id_or_name) = "Long" Then
             id = id_or_name
         ElseIf VarType(id_or_name) = vbString Then
-            s = "SELECT id_secure FROM secure_classes WHERE name = '" & Replace(CStr(id_or_name), "'", "''") & "';"
+            s = "SELECT id_class AS id_secure FROM classes_list WHERE name = '" & Replace(CStr(id_or_name), "'", "''") & "';"
             rs = p_db(1).OpenCursor(s, dbCursorType.dbCursorTypeForwardOnly, dbLockType.dbLockTypeReadOnly, False)
 
             If Not rs.BOF Then
@@ -524,7 +524,7 @@ On Error GoTo err_
         If TypeName(id_or_name) = "Short" Or TypeName(id_or_name) = "Integer" Or TypeName(id_or_name) = "Long" Then
             id = id_or_name
         ElseIf VarType(id_or_name) = vbString Then
-            s = "SELECT id_secure FROM secure_classes WHERE name = '" & Replace(CStr(id_or_name), "'", "''") & "';"
+            s = "SELECT id_class AS id_secure FROM classes_list WHERE name = '" & Replace(CStr(id_or_name), "'", "''") & "';"
             rs = p_db(1).OpenCursor(s, dbCursorType.dbCursorTypeForwardOnly, dbLockType.dbLockTypeReadOnly, False)
 
             If Not rs.BOF Then

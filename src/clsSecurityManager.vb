@@ -182,7 +182,7 @@ Err_Handler:
         End If
         On Error GoTo Err_Handler
         p_db(1).BeginTrans()
-        strSQL = "SELECT MAX(id) AS max_id FROM privileges_list"
+        strSQL = "SELECT MAX(id_privilege) AS max_id FROM privileges_list"
         rsCursor = p_db(1).OpenCursor(strSQL, GlobDef.dbCursorType.dbCursorTypeStatic, GlobDef.dbLockType.dbLockTypeReadOnly, False)
         If Not rsCursor.BOF Then
             Privilege.Id = NullToNumeric(rsCursor("max_id").Value) + 1
@@ -232,7 +232,7 @@ Err_Handler:
         p_db(1).BeginTrans()
         'Команда SQL по добавлению записи в таблицу привелегий
 
-        strSQL = "SELECT MAX(id) AS max_id FROM privileges_list"
+        strSQL = "SELECT MAX(id_privilege) AS max_id FROM privileges_list"
         rsCursor = p_db(1).OpenCursor(strSQL, GlobDef.dbCursorType.dbCursorTypeStatic, GlobDef.dbLockType.dbLockTypeReadOnly, False)
         If Not rsCursor.BOF Then
             Privilege.Id = NullToNumeric(rsCursor("max_id").Value) + 1

@@ -592,7 +592,7 @@ ErrHandler:
         On Error GoTo ErrHandler
 
         p_db.Item(1).BeginTrans()
-        IncludeUserInGroup(id_user, id_target_group, False)
+        IncludeUserInGroup(id_user, id_target_group, True)
         ExcludeUserFromGroup(id_user, id_initial_group)
         p_db.Item(1).CommitTrans()
         Exit Sub

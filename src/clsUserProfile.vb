@@ -606,9 +606,34 @@ ErrorHandler:
 
     End Function
 
+    ''' <summary>
+    ''' The base privileges that the user and the user's group hold on ClassName: from the cache while
+    ''' UseCaching is on, else from the secv_ views. Without ClassName, a Collection for every class,
+    ''' keyed by class name as BasePrivilegesCache keeps them.
+    ''' </summary>
     Public Function GetPrivilegesList(Optional ByVal ClassName As String = vbNullString) As Collection
         Dim Coll As Collection
         Coll = New Collection
+
+        If InUse Then
+            If UseCaching Then
+                Coll = p_privileges
+            Else
+                Dim Params As New colParameters
+                Params.Add(New clsParameter With {.Value = User.Id})
+                Params.Add(New clsParameter With {.Value = User.id_group})
+                Dim Curs As clsCursor = p_db(1).OpenParamCursor("SELECT class_name, base_privilege FROM secv_users_privileges WHERE id_user = ?" & _
+                    " UNION SELECT class_name, base_privilege FROM secv_groups_privileges WHERE id_group = ?", Params)
+                Do Until Curs.EOF
+                    If Not Coll.Contains(Curs.Fields("class_name").Value) Then Coll.Add(New Collection, Curs.Fields("class_name").Value)
+                    Coll(Curs.Fields("class_name").Value).Add(Curs.Fields("base_privilege").Value)
+                    Curs.MoveNext()
+                Loop
+                Curs.CloseCursor()
+            End If
+            ClassName = Trim$(ClassName)
+            If Len(ClassName) > 0 Then Coll = If(Coll.Contains(ClassName), Coll(ClassName), New Collection)
+        End If
 
         GetPrivilegesList = Coll
     End Function
