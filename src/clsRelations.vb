@@ -141,10 +141,11 @@ err_:
 err2_:
         mRoot(1).RollbackTrans()
 err_:
+        GlobDef.strErrDesc = Err.Description
         If TypeName(crs) <> "Nothing" Then
             crs.CloseCursor()
         End If
-        Err.Raise(-2147221503, , "Ошибка при смене ида!" & Err.Description)
+        Err.Raise(-2147221503, , "Ошибка при смене ида!" & GlobDef.strErrDesc)
     End Sub
 
     Public Function FillRelations(ByVal TableName As String, Optional ByVal ForChange As Boolean = True, Optional ByVal ForChangeId As Boolean = False) As colRelations

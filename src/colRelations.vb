@@ -59,16 +59,19 @@ EmptyResultHandler:
 
     ' Updates the existing element in the collection.
     Public Sub Update(ByRef Item As clsRelation)
-        ' Copies the values into the element stored under Item.RelationField, so that element
-        ' keeps its identity. A key that matches nothing raises from mCol.Item, and there is no
+        ' Copies the values into the first stored element whose RelationField matches, so that
+        ' element keeps its identity. When none matches, mCol.Item raises, and there is no
         ' handler here.
         Dim newObj As clsRelation
 
-        newObj = New clsRelation
+        For Each newObj In mCol
+            If newObj.RelationField = Item.RelationField Then
+                Item.copyTo(newObj)
+                Exit Sub
+            End If
+        Next
 
-        Item.copyTo(newObj)
-
-        newObj.copyTo(mCol.Item(Item.RelationField))
+        newObj = mCol.Item(Item.RelationField)
 
     End Sub
 
