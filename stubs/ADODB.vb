@@ -51,7 +51,6 @@ Namespace ADODB
 
     Public Enum FieldAttributeEnum
         adFldUpdatable = 4
-        adFldIsNullable = &H20
         adFldKeyColumn = &H8000
     End Enum
 
@@ -530,7 +529,6 @@ Namespace ADODB
                 If mRecordset.Supports(CursorOptionEnum.adUpdate) AndAlso Not True.Equals(mSchema("IsReadOnly")) Then
                     Attributes += FieldAttributeEnum.adFldUpdatable
                 End If
-                If True.Equals(mSchema("AllowDBNull")) Then Attributes += FieldAttributeEnum.adFldIsNullable
                 If True.Equals(mSchema("IsKey")) Then Attributes += FieldAttributeEnum.adFldKeyColumn
             End Get
         End Property

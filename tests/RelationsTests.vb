@@ -25,19 +25,6 @@ Public Class RelationsTests
         Relations = Connect().Relations
     End Sub
 
-    Private Function Ids(ByVal Statement As String) As String
-        Dim Conn As New Data.Odbc.OdbcConnection("DSN=" & Dsn & ";UID=" & UserName & ";PWD=" & Password)
-        Conn.Open()
-        Dim Found As New List(Of String)
-        Using Reader = New Data.Odbc.OdbcCommand(Statement, Conn).ExecuteReader()
-            Do While Reader.Read()
-                Found.Add(Reader(0).ToString())
-            Loop
-        End Using
-        Conn.Close()
-        Return String.Join(",", Found)
-    End Function
-
     <Fact>
     Public Sub ReferencesAreFoundAndFollowed()
         Assert.Equal("id", Relations.IdField("Goods "))
@@ -59,20 +46,20 @@ Public Class RelationsTests
     <Fact>
     Public Sub IdsAreReplacedChangedAndPacked()
         Relations.ReplaceID("units", 10, 2)
-        Assert.Equal("1,2,20", Ids("SELECT id FROM units ORDER BY id"))
-        Assert.Equal("2,20,2", Ids("SELECT id_unit FROM orders ORDER BY id"))
+        Assert.Equal("1,2,20", Column("SELECT id FROM units ORDER BY id"))
+        Assert.Equal("2,20,2", Column("SELECT id_unit FROM orders ORDER BY id"))
 
         Relations.ChangeId("units", 20, 30)
-        Assert.Equal("u20", Ids("SELECT key_name FROM units WHERE id = 30"))
-        Assert.Equal("2,30,2", Ids("SELECT id_unit FROM orders ORDER BY id"))
+        Assert.Equal("u20", Column("SELECT key_name FROM units WHERE id = 30"))
+        Assert.Equal("2,30,2", Column("SELECT id_unit FROM orders ORDER BY id"))
         Dim Refused As Exception = Assert.ThrowsAny(Of Exception)(Sub() Relations.ChangeId("units", 30, 1))
         Assert.Contains("Строка с таким ИДом уже существует!", Refused.Message)
 
         Sql("INSERT INTO units VALUES (40, 'u40', 'roll')", "INSERT INTO orders VALUES (4, NULL, 40)")
         Relations.ChangeAndPackId("units", 1, "key_name")
-        Assert.Equal("1,2,3,4", Ids("SELECT id FROM units ORDER BY id"))
-        Assert.Equal("u1,u2,u20,u40", Ids("SELECT key_name FROM units ORDER BY id"))
-        Assert.Equal("2,3,2,4", Ids("SELECT id_unit FROM orders ORDER BY id"))
+        Assert.Equal("1,2,3,4", Column("SELECT id FROM units ORDER BY id"))
+        Assert.Equal("u1,u2,u20,u40", Column("SELECT key_name FROM units ORDER BY id"))
+        Assert.Equal("2,3,2,4", Column("SELECT id_unit FROM orders ORDER BY id"))
     End Sub
 
     <Fact>

@@ -13,10 +13,14 @@ Public Module TestDb
         Connect.Initialize(Dsn, If(User, UserName), Password, p_IdDepart:=IdDepart)
     End Function
 
-    ''' <summary>Runs statements on a connection of its own, outside the library.</summary>
+    ''' <summary>A connection of the tests' own, outside the library.</summary>
+    Private Function Open() As OdbcConnection
+        Open = New OdbcConnection("DSN=" & Dsn & ";UID=" & UserName & ";PWD=" & Password)
+        Open.Open()
+    End Function
+
     Public Sub Sql(ByVal ParamArray Statements() As String)
-        Using Conn As New OdbcConnection("DSN=" & Dsn & ";UID=" & UserName & ";PWD=" & Password)
-            Conn.Open()
+        Using Conn As OdbcConnection = Open()
             For Each Statement As String In Statements
                 Using Cmd As New OdbcCommand(Statement, Conn)
                     Cmd.ExecuteNonQuery()
@@ -26,12 +30,20 @@ Public Module TestDb
     End Sub
 
     Public Function Scalar(ByVal Statement As String) As Object
-        Using Conn As New OdbcConnection("DSN=" & Dsn & ";UID=" & UserName & ";PWD=" & Password)
-            Conn.Open()
-            Using Cmd As New OdbcCommand(Statement, Conn)
-                Return Cmd.ExecuteScalar()
-            End Using
+        Using Conn As OdbcConnection = Open(), Cmd As New OdbcCommand(Statement, Conn)
+            Return Cmd.ExecuteScalar()
         End Using
+    End Function
+
+    ''' <summary>The first column of every row, joined with commas.</summary>
+    Public Function Column(ByVal Statement As String) As String
+        Dim Found As New List(Of String)
+        Using Conn As OdbcConnection = Open(), Reader As OdbcDataReader = New OdbcCommand(Statement, Conn).ExecuteReader()
+            Do While Reader.Read()
+                Found.Add(Reader(0).ToString())
+            Loop
+        End Using
+        Return String.Join(",", Found)
     End Function
 
     ''' <summary>Empties the security tables and registers the test role as an administrator (id 1).</summary>
