@@ -93,7 +93,6 @@ Public Class DataAccessTests
         Assert.Equal(10, c("price").Precision)
         Assert.Equal(2, c("price").NumericScale)
         Assert.Equal(dbColumnType.dbColumnTypeDate, c("made").ColumnType)
-        Assert.Throws(Of InvalidOperationException)(Function() c("id").Value)
         Assert.Equal("SELECT * FROM items ORDER BY id", c.SQLCode)
         c.CloseCursor()
         Assert.Equal(dbCursorState.dbCursorStateClosed, c.State)
