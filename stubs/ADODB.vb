@@ -105,7 +105,6 @@ Namespace ADODB
     Public Class Connection
         Friend Native As OdbcConnection
         Friend Transaction As OdbcTransaction
-        Private mConnectionString As String
         Public CommandTimeout As Integer = 30
         Public ConnectionTimeout As Integer = 15
         Public CursorLocation As CursorLocationEnum = CursorLocationEnum.adUseServer
@@ -116,14 +115,7 @@ Namespace ADODB
         End Sub
 
         ''' <summary>The ODBC connection string as it was given, so that it opens again.</summary>
-        Public Property ConnectionString() As String
-            Get
-                Return mConnectionString
-            End Get
-            Set(ByVal Value As String)
-                mConnectionString = Value
-            End Set
-        End Property
+        Public ConnectionString As String
 
         Public ReadOnly Property Provider() As String
             Get
@@ -138,8 +130,8 @@ Namespace ADODB
         End Property
 
         Public Sub Open(Optional ByVal ConnectionString As String = Nothing)
-            If Len(ConnectionString) > 0 Then mConnectionString = ConnectionString
-            Native = New OdbcConnection(mConnectionString)
+            If Len(ConnectionString) > 0 Then Me.ConnectionString = ConnectionString
+            Native = New OdbcConnection(Me.ConnectionString)
             Native.ConnectionTimeout = ConnectionTimeout
             Native.Open()
             Properties.SetValue("DBMS Name", Info(17))

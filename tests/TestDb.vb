@@ -8,9 +8,9 @@ Public Module TestDb
     Public ReadOnly UserName As String = Environ("DBSERVICES_USER")
     Public ReadOnly Password As String = Environ("DBSERVICES_PASSWORD")
 
-    Public Function Connect(Optional ByVal User As String = Nothing, Optional ByVal IdDepart As Integer = 0) As DbServicesAdo.clsDB
+    Public Function Connect(Optional ByVal IdDepart As Integer = 0) As DbServicesAdo.clsDB
         Connect = New DbServicesAdo.clsDB
-        Connect.Initialize(Dsn, If(User, UserName), Password, p_IdDepart:=IdDepart)
+        Connect.Initialize(Dsn, UserName, Password, p_IdDepart:=IdDepart)
     End Function
 
     ''' <summary>A connection of the tests' own, outside the library.</summary>
