@@ -289,7 +289,6 @@ ErrorHandler:
 
         Dim Cursor As New clsCursor
 
-        Command.Execute()
         NewCursor = Command.Execute
 
         Cursor.SetNativeObj(NewCursor)

@@ -146,6 +146,8 @@ Public Class DataAccessTests
         Assert.Equal("two", c(0).Value)
         Copy.Clear()
         Assert.Equal(0, Copy.Count)
+        Sql("DROP SEQUENCE IF EXISTS once", "CREATE SEQUENCE once")
+        Assert.Equal(1L, db(1).OpenParamCursor("SELECT nextval('once')", Copy)(0).Value)
     End Sub
 
     <Fact>
