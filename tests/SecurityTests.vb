@@ -61,6 +61,8 @@ Public Class SecurityTests
         Assert.Contains("назначено более одной роли", Message(Sub() um.Retrieve("ivan")))
         um.Delete(2)
         Assert.Contains("не зарегистрирован", Message(Sub() um.Retrieve("ivan")))
+        um.AddNew(New clsUser With {.user_name = "petr", .full_name = "Petr"})
+        Assert.Equal(0L, Scalar("SELECT count(*) FROM sys_user_roles WHERE id_user = 2"))
 
         Sql("UPDATE user_group SET status = 2")
         Dim NotAdmin As clsUserManager = Connect().SecurityManager.UserManager
