@@ -558,7 +558,8 @@ ErrorHandler:
         If (IdsColl.Count = 0) Then
 
             If (Not UseCaching) Then
-                RefreshCachedData()
+                ClearCache()
+                CreateListPrivilegesCache()
             End If
 
             LookUpObjectsListInCache(ClassName, IdsColl, AccessCharacter)

@@ -229,11 +229,11 @@ Public Class SecurityTests
             Assert.DoesNotContain(BasePrivilege.secDeleteObject, Held)
             Assert.True(Profile.GetPrivilegesList().Contains("Order"))
             Assert.Equal(0, Profile.GetPrivilegesList("Other").Count)
+            Assert.Equal(" IN ( 3,7) ", Profile.GetAccessibleListAsWhereString("Order"))
+            Assert.Equal(" NOT IN ( 5) ", Profile.GetAccessibleListAsWhereString("Item"))
+            Assert.Null(Profile.GetAccessibleListAsWhereString("Other"))
         Next
         Profile.UseCaching = True
-        Assert.Equal(" IN ( 3,7) ", Profile.GetAccessibleListAsWhereString("Order"))
-        Assert.Equal(" NOT IN ( 5) ", Profile.GetAccessibleListAsWhereString("Item"))
-        Assert.Null(Profile.GetAccessibleListAsWhereString("Other"))
         Sql("DELETE FROM group_rights")
         Assert.True(Profile.IsActionPossible("Order", BasePrivilege.secUpdateObject))
         Profile.RefreshCachedData()
