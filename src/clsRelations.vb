@@ -240,7 +240,11 @@ err_:
 
         col = FillRelations(TableName, ForChange, True)
         For Each rel In col
-            mRoot.Item(1).Execute("Update " & rel.RelationTableName & " SET " & rel.RelationField & "=" & NewId & " WHERE " & rel.RelationField & "=" & OldId, 0, False)
+            If rel.IsFieldNumeric Then
+                mRoot.Item(1).Execute("Update " & rel.RelationTableName & " SET " & rel.RelationField & "=" & NewId & " WHERE " & rel.RelationField & "=" & OldId, 0, False)
+            Else
+                mRoot.Item(1).Execute("Update " & rel.RelationTableName & " SET " & rel.RelationField & "='" & Replace(NewId & "", "'", "''") & "' WHERE " & rel.RelationField & "='" & Replace(OldId & "", "'", "''") & "'", 0, False)
+            End If
             System.Windows.Forms.Application.DoEvents()
         Next
 

@@ -54,6 +54,8 @@ Public Class RelationsTests
         Assert.Equal("2,30,2", Column("SELECT id_unit FROM orders ORDER BY id"))
         Dim Refused As Exception = Assert.ThrowsAny(Of Exception)(Sub() Relations.ChangeId("units", 30, 1))
         Assert.Contains("Строка с таким ИДом уже существует!", Refused.Message)
+        Relations.ChangeId("goods", 2, 5)
+        Assert.Equal("5", Column("SELECT goods_code FROM notes"))
 
         Sql("INSERT INTO units VALUES (40, 'u40', 'roll')", "INSERT INTO orders VALUES (4, NULL, 40)")
         Relations.ChangeAndPackId("units", 1, "key_name")
