@@ -23,7 +23,7 @@ Imports VB = Microsoft.VisualBasic
 
         Do Until crs1.EOF
             If (crs1(IdField(TableName)).Value >= StartId _
-                And (crs1(IdField(TableName)).Value <= (StartId + crs1.RecordCount) Or crs1(IdField(TableName)).Value <= StartCount)) Then
+                And (crs1(IdField(TableName)).Value < (StartId + crs1.RecordCount) Or crs1(IdField(TableName)).Value <= StartCount)) Then
                 If crs1(IdField(TableName)).Value = StartCount Then
                     StartCount = StartCount + 1
                 End If

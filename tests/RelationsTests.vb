@@ -57,11 +57,11 @@ Public Class RelationsTests
         Relations.ChangeId("goods", 2, 5)
         Assert.Equal("5", Column("SELECT goods_code FROM notes"))
 
-        Sql("INSERT INTO units VALUES (40, 'u40', 'roll')", "INSERT INTO orders VALUES (4, NULL, 40)")
+        Sql("INSERT INTO units VALUES (4, 'u4', 'roll'), (5, 'u5', 'bag'), (7, 'u7', 'can')", "INSERT INTO orders VALUES (4, NULL, 7)")
         Relations.ChangeAndPackId("units", 1, "key_name")
-        Assert.Equal("1,2,3,4", Column("SELECT id FROM units ORDER BY id"))
-        Assert.Equal("u1,u2,u20,u40", Column("SELECT key_name FROM units ORDER BY id"))
-        Assert.Equal("2,3,2,4", Column("SELECT id_unit FROM orders ORDER BY id"))
+        Assert.Equal("1,2,3,4,5,6", Column("SELECT id FROM units ORDER BY id"))
+        Assert.Equal("u1,u2,u7,u4,u5,u20", Column("SELECT key_name FROM units ORDER BY id"))
+        Assert.Equal("2,6,2,3", Column("SELECT id_unit FROM orders ORDER BY id"))
     End Sub
 
     <Fact>
