@@ -224,6 +224,9 @@ ErrHandler:
         'удаление по коду группы
         sql_query = "DELETE FROM user_rights WHERE id_user = " & CStr(Id) & ";"
         p_db.Item(1).Execute(sql_query, 0, False)
+        Dim Params As New colParameters
+        Params.Add(New clsParameter With {.Value = Id})
+        p_db.Item(1).OpenParamCursor("DELETE FROM sys_user_roles WHERE id_user = ?", Params)
         sql_query = "DELETE FROM sys_user WHERE id = " & CStr(Id) & ";"
         p_db.Item(1).Execute(sql_query, 0, False)
         If Not without_transaction Then p_db.Item(1).CommitTrans()

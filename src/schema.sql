@@ -2,7 +2,7 @@
 -- them: run.sh loads this file into the test database.
 CREATE TABLE user_group (id integer PRIMARY KEY, i_name varchar(100) NOT NULL, status integer NOT NULL);
 CREATE TABLE sys_user (id integer PRIMARY KEY, user_name varchar(50) NOT NULL, full_name varchar(100) NOT NULL, id_group integer);
-CREATE TABLE sys_user_roles (id_user integer NOT NULL REFERENCES sys_user (id) ON DELETE CASCADE, id_depart integer, id_group integer NOT NULL);
+CREATE TABLE sys_user_roles (id_user integer NOT NULL, id_depart integer, id_group integer NOT NULL);
 CREATE TABLE user_rights (id_user integer NOT NULL, id_privilege integer NOT NULL);
 CREATE TABLE group_rights (id_privilege integer NOT NULL, id_group integer NOT NULL);
 CREATE TABLE privileges_list (id_privilege integer PRIMARY KEY, id_secure integer NOT NULL, base_privilege integer NOT NULL,
