@@ -289,7 +289,7 @@ ErrorHandler:
 
         Dim Cursor As New clsCursor
 
-        NewCursor = Command.Execute
+        NewCursor.Open(Command, , NativeCursorType, NativeLockType)
 
         Cursor.SetNativeObj(NewCursor)
 

@@ -218,16 +218,18 @@ Namespace ADODB
             End Get
         End Property
 
-        ''' <summary>Open() with no arguments opens again with the settings the recordset holds.</summary>
+        ''' <summary>Open() with no arguments opens again with the settings the recordset holds; Source may be a Command.</summary>
         Public Sub Open(Optional ByVal Source As Object = Nothing, Optional ByVal ActiveConnection As Object = Nothing, _
                         Optional ByVal CursorType As CursorTypeEnum = CursorTypeEnum.adOpenUnspecified, _
                         Optional ByVal LockType As LockTypeEnum = LockTypeEnum.adLockUnspecified, _
                         Optional ByVal Options As Integer = -1)
+            Dim Command As Command = TryCast(Source, Command)
+            If Command IsNot Nothing Then Source = Command.CommandText : ActiveConnection = Command.ActiveConnection
             If Source IsNot Nothing Then Me.Source = Source
             If ActiveConnection IsNot Nothing Then mConnection = ActiveConnection
             If CursorType = CursorTypeEnum.adOpenUnspecified Then CursorType = mCursorType
             If LockType = LockTypeEnum.adLockUnspecified Then LockType = Me.LockType
-            Load(mConnection, mConnection.NewCommand(CStr(Me.Source)), CursorType, LockType)
+            Load(mConnection, If(Command Is Nothing, mConnection.NewCommand(CStr(Me.Source)), Command.NewCommand()), CursorType, LockType)
         End Sub
 
         Friend Sub Load(ByVal Connection As Connection, ByVal Command As OdbcCommand, _
@@ -556,15 +558,12 @@ Namespace ADODB
             Return New Parameter With {.Name = Name, .Type = Type, .Direction = Direction, .Size = Size, .Value = Value}
         End Function
 
-        Public Function Execute() As Recordset
-            Dim Connection As Connection = ActiveConnection
-            Dim Native As OdbcCommand = Connection.NewCommand(CommandText)
-            Native.CommandTimeout = CommandTimeout
+        Friend Function NewCommand() As OdbcCommand
+            NewCommand = CType(ActiveConnection, Connection).NewCommand(CommandText)
+            NewCommand.CommandTimeout = CommandTimeout
             For Each Item As Parameter In Parameters
-                Native.Parameters.AddWithValue(Item.Name, If(Item.Type = DataTypeEnum.adBigInt, CLng(Item.Value), Item.Value))
+                NewCommand.Parameters.AddWithValue(Item.Name, If(Item.Type = DataTypeEnum.adBigInt, CLng(Item.Value), Item.Value))
             Next
-            Execute = New Recordset
-            Execute.Load(Connection, Native, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly)
         End Function
     End Class
 

@@ -147,7 +147,9 @@ Public Class DataAccessTests
         Copy.Clear()
         Assert.Equal(0, Copy.Count)
         Sql("DROP SEQUENCE IF EXISTS once", "CREATE SEQUENCE once")
-        Assert.Equal(1L, db(1).OpenParamCursor("SELECT nextval('once')", Copy)(0).Value)
+        c = db(1).OpenParamCursor("SELECT nextval('once')", Copy, dbCursorType.dbCursorTypeKeyset, dbLockType.dbLockTypeOptimistic)
+        Assert.Equal(1L, c(0).Value)
+        Assert.Equal(dbLockType.dbLockTypeOptimistic, c.LockType)
     End Sub
 
     <Fact>
