@@ -443,22 +443,30 @@ ErrHandler:
             Exit Function
         End If
 
-        sql_query = "SELECT id, user_name AS key_name, full_name AS name, id_group FROM sys_user "
+        Dim add_where As String, Params As New colParameters
+        sql_query = "SELECT id_user AS id, id_user AS key_name, id_group, id_depart FROM sys_user_roles "
 
-        If IdGroup = -1 Then
-            If Len(FilterString) > 0 Then sql_query = sql_query & " WHERE " & FilterString
-        Else
-            If IdGroup = 0 Then
-                sql_query = sql_query & "WHERE  id_group IS NULL"
-            Else
-                sql_query = sql_query & "WHERE id_group = " & CType(IdGroup, String)
-            End If
-            If Len(FilterString) > 0 Then sql_query = sql_query & " AND " & FilterString
+        ' A zero IdUser or IdGroup and an IdDepart of -1 filter nothing; IdDepart 0 means no department.
+        If IdUser > 0 Then
+            add_where = add_where & " AND id_user = ?"
+            Params.Add(New clsParameter With {.Value = IdUser})
         End If
-        sql_query = sql_query & " ORDER BY user_name;"
+        If IdGroup > 0 Then
+            add_where = add_where & " AND id_group = ?"
+            Params.Add(New clsParameter With {.Value = IdGroup})
+        End If
+        If IdDepart = 0 Then
+            add_where = add_where & " AND id_depart IS NULL"
+        ElseIf IdDepart > 0 Then
+            add_where = add_where & " AND id_depart = ?"
+            Params.Add(New clsParameter With {.Value = IdDepart})
+        End If
+        If Len(FilterString) > 0 Then add_where = add_where & " AND " & FilterString
+        If Len(add_where) > 0 Then sql_query = sql_query & " WHERE " & Mid(add_where, 5)
+        sql_query = sql_query & " ORDER BY id_user;"
 
         On Error GoTo ErrHandler
-        ListRoles = p_db.Item(1).OpenCursor(sql_query, dbCursorType.dbCursorTypeStatic, dbLockType.dbLockTypeReadOnly, False)
+        ListRoles = p_db.Item(1).OpenParamCursor(sql_query, Params)
         Exit Function
 ErrHandler:
         Err.Raise(Err.Number, , "Пользователи - " & Err.Description)

@@ -114,6 +114,8 @@ Public Class SecurityTests
         um.UpdateRole(Moved, Role)
         Assert.Equal(7, Scalar("SELECT id_depart FROM sys_user_roles WHERE id_user = 2"))
         Assert.Equal(2, um.ListRoles(IdGroup:=1).RecordCount)
+        Assert.Equal(7, um.ListRoles(IdUser:=2)("id_depart").Value)
+        Assert.Equal(1, um.ListRoles(IdGroup:=1, IdDepart:=0).RecordCount)
         Assert.Contains("Не задана группа!", Message(Sub() um.AddNewRole(New clsUserRole With {.IdUser = 2})))
         um.DeleteRole(Moved)
         Assert.Equal(0L, Scalar("SELECT count(*) FROM sys_user_roles WHERE id_user = 2"))
