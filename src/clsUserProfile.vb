@@ -387,8 +387,7 @@ ErrorHandler:
 
         On Error GoTo ErrorHandler
 
-        ' With class_name_last set to Nothing, the first row's class compares as changed unless
-        ' its name is empty.
+        ' With class_name_last set to Nothing, the first row's key compares as changed.
         class_name = Nothing
         class_name_last = Nothing
 
@@ -429,9 +428,9 @@ ErrorHandler:
                 class_name_key = ForbidingKey(class_name)
             End If
 
-            ' The target collection is looked up or created only when the class name changes.
-            ' Following rows of the same class are added to it.
-            If class_name <> class_name_last Then
+            ' The target collection is looked up or created only when the key changes.
+            ' Following rows of the same key are added to it.
+            If class_name_key <> class_name_last Then
                 Coll = Nothing
                 On Error Resume Next
                 ' A missing key raises. The error is swallowed, so a new collection is created and
@@ -446,7 +445,7 @@ ErrorHandler:
             End If
 
             Coll.add(id_object)
-            class_name_last = class_name
+            class_name_last = class_name_key
             Curs.MoveNext()
         End While
         Curs.CloseCursor()

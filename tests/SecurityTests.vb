@@ -212,9 +212,9 @@ Public Class SecurityTests
         AddOrderClass()
         Sql("UPDATE user_group SET status = 2",
             "INSERT INTO classes_list VALUES (2, 'Item', 'Items', 'items', 'id', NULL), (3, 'Other', 'Other', 'other', 'id', NULL)",
-            "INSERT INTO privileges_list VALUES (1, 1, 1, 'Read', 1), (2, 1, 2, 'Update', 1), (3, 1, 5, 'Some', 1), (4, 2, 5, 'Not these', 2)",
-            "INSERT INTO user_rights VALUES (1, 1), (1, 3), (1, 4)", "INSERT INTO group_rights VALUES (2, 1)",
-            "INSERT INTO objects_lists VALUES (3, 3), (3, 7), (4, 5)")
+            "INSERT INTO privileges_list VALUES (1, 1, 1, 'Read', 1), (2, 1, 2, 'Update', 1), (3, 1, 5, 'Some', 1), (4, 2, 5, 'Not these', 2), (5, 2, 5, 'These', 1)",
+            "INSERT INTO user_rights VALUES (1, 1), (1, 3), (1, 4), (1, 5)", "INSERT INTO group_rights VALUES (2, 1)",
+            "INSERT INTO objects_lists VALUES (3, 3), (3, 7), (4, 5), (5, 6)")
         Dim sm As clsSecurityManager = Connect().SecurityManager
         Dim Profile As clsUserProfile = sm.CurrentUserProfile
         Assert.True(Profile.UseCaching)
