@@ -330,9 +330,9 @@ On Error GoTo err_
         S = "UPDATE privileges_list SET name='" & Replace(It.Name, "'", "''") & "', id_secure=" & It.IdSecure & _
              ", base_privilege=" & It.BasePrivilege & ", access_character=" & It.AccessCharacter & " WHERE id_privilege=" & It.Id
         p_db(1).Execute(S, 0, False)
+        S = "DELETE FROM objects_lists WHERE id_privilege = " & It.Id & ";"
+        p_db(1).Execute(S, 0, False)
         If It.BasePrivilege = BasePrivilege.secObjectList Then
-            S = "DELETE FROM objects_lists WHERE id_privilege = " & It.Id & ";"
-            p_db(1).Execute(S, 0, False)
             For Each Value In It.IdsList
                 S = "INSERT INTO objects_lists (id_privilege, id_object) VALUES (" & It.Id & ", " & Value & ");"
                 p_db(1).Execute(S, 0, False)

@@ -179,6 +179,13 @@ Public Class SecurityTests
         sc.DeletePrivilege(1)
         Assert.Equal(1, sc.ListPrivileges().RecordCount)
         Assert.Equal(0L, Scalar("SELECT count(*) FROM objects_lists"))
+        Read.BasePrivilege = BasePrivilege.secObjectList
+        Read.IdsList.Add(4)
+        sc.UpdatePrivilege(Read)
+        Read.BasePrivilege = BasePrivilege.secReadObject
+        Read.IdsList.Clear()
+        sc.UpdatePrivilege(Read)
+        Assert.Equal(0, sc.RetrievePrivilege(2).IdsList.Count)
     End Sub
 
     <Fact>
