@@ -64,6 +64,7 @@ Imports VB = Microsoft.VisualBasic
 
                     mRoot.Item(1).Execute("Delete FROM " & TableName & " WHERE " & IdField(TableName) & "=" & crs1(IdField(TableName)).Value, 0, False)
                     mRoot(1).CommitTrans()
+                    On Error GoTo err_
 
                     crs1.MoveNext()
 

@@ -544,6 +544,7 @@ On Error GoTo err_
 
         End If
 
+        On Error GoTo err2_
         p_db(1).BeginTrans()
         If DeleteAll Then
             DeleteAllPrivileges(id)
@@ -555,8 +556,9 @@ On Error GoTo err_
         RefreshCache()
 
         Exit Sub
-err_:
+err2_:
         p_db(1).RollbackTrans()
+err_:
         Err.Raise(Err.Number, , "Защищаемые классы - " & Err.Description)
     End Sub
     Private Sub DeleteAllPrivileges(ByVal id_class As Short)

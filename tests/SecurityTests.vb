@@ -144,6 +144,7 @@ Public Class SecurityTests
         sc.DeleteIdSecure(CShort(2))
         sc.AddNewInSecure(CShort(2))
         Assert.Contains("не описан в таблице Classes", Message(Sub() sc.AddNewInSecure("Nothing such")))
+        Assert.Contains("не описан в таблице Classes", Message(Sub() sc.DeleteIdSecure("Nothing such")))
         sc.Delete(2)
         Assert.Equal(1, sc.List().RecordCount)
         Assert.Equal(1, sc.ListFromSecure().RecordCount)
