@@ -320,9 +320,12 @@ ErrorHandler:
         NetAdapter = New OleDb.OleDbDataAdapter
         NetAdapter.SelectCommand = NetCmd
         NetDs = New System.Data.DataSet("Main")
-        NetAdapter.Fill(NetDs, "Main")
+        Try
+            NetAdapter.Fill(NetDs, "Main")
 
-        FillDataSet = NetDs
-        NetConn.Close()
+            FillDataSet = NetDs
+        Finally
+            NetConn.Close()
+        End Try
     End Function
 End Class

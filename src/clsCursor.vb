@@ -385,10 +385,13 @@ Public Function ToDataSet() As System.Data.DataSet
     NetAdapter = New OleDb.OleDbDataAdapter
     NetAdapter.SelectCommand = NetCmd
     NetDs = New System.Data.DataSet("Main")
-    NetAdapter.Fill(NetDs, "Main")
+    Try
+        NetAdapter.Fill(NetDs, "Main")
 
-    ToDataSet = NetDs
-    NetConn.Close()
+        ToDataSet = NetDs
+    Finally
+        NetConn.Close()
+    End Try
 End Function
 
 Public Sub Cancel()

@@ -445,6 +445,7 @@ closeError:
                 End If
 
             Loop While c.RecordCount > 0
+            c.CloseCursor()
         End If
 
     End Function

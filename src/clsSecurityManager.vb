@@ -58,6 +58,7 @@ Public Class clsSecurityManager
             If Not (rstUserPrivilegesList.BOF And rstUserPrivilegesList.EOF) Then
                 GroupPrivelegesAccessible = rstUserPrivilegesList(0).Value
             End If
+            rstUserPrivilegesList.CloseCursor()
         End If
         rstUserPrivilegesList = Nothing
 
@@ -81,8 +82,9 @@ Err_Handler:
             strSQLs = "SELECT UR.id_privilege from user_rights UR, privileges_list P  where UR.id_privilege=P.id_privilege AND UR.id_user=" & Id & " AND P.id_secure=" & id_Secure & " AND P.base_privilege=" & basePrivelege
             rstUserPrivilegesList = p_db(1).OpenCursor(strSQLs, GlobDef.dbCursorType.dbCursorTypeStatic, GlobDef.dbLockType.dbLockTypeReadOnly, False)
             If Not (rstUserPrivilegesList.BOF And rstUserPrivilegesList.EOF) Then
-                Return rstUserPrivilegesList(0).Value
+                UserPrivelegesAccessible = rstUserPrivilegesList(0).Value
             End If
+            rstUserPrivilegesList.CloseCursor()
         End If
         Exit Function
 
@@ -105,8 +107,9 @@ Err_Handler:
             strSQLs = "SELECT p.id_privilege from privileges_list P  where  P.id_secure=" & id_Secure & " AND P.base_privilege=" & basePrivelege
             rstUserPrivilegesList = p_db(1).OpenCursor(strSQLs, GlobDef.dbCursorType.dbCursorTypeStatic, GlobDef.dbLockType.dbLockTypeReadOnly, False)
             If Not (rstUserPrivilegesList.BOF And rstUserPrivilegesList.EOF) Then
-                Return rstUserPrivilegesList(0).Value
+                IdPriveleges = rstUserPrivilegesList(0).Value
             End If
+            rstUserPrivilegesList.CloseCursor()
         End If
         Return IdPriveleges
 
