@@ -591,5 +591,6 @@ err_:
         p_db = DB
         p_sm = SM
         InUse = SM.InUse
+        Initialize = True
     End Function
 End Class

@@ -682,6 +682,7 @@ ErrHandler:
         p_db = DB
         p_sm = SM
         InUse = SM.InUse
+        Initialize = True
     End Function
 
 End Class
