@@ -20,62 +20,39 @@ Imports System.Runtime.InteropServices
 
 	Public Property RootObj() As clsDB
 		Get
-            Dim ret_Val As clsDB
-            ' Assign instance
-            ret_Val = mRoot
-            ' Return value
-            RootObj = ret_Val
+            RootObj = mRoot
 		End Get
 		Set(ByVal Value As clsDB)
-            ' update instance
 			mRoot = Value 
 		End Set
 	End Property
 
     Public ReadOnly Property GetNativeObject() As Object
         Get
-            Dim ret_Val As Object
-            ' Assign instance
-            ret_Val = NativeObj
-            ' Return value
-            GetNativeObject = ret_Val
+            GetNativeObject = NativeObj
         End Get
     End Property
 
     Public Property Id() As Short
         Get
-            Dim ret_Val As Short
-            ' Assign instance
-            ret_Val = m_Id
-            ' Return value
-            Id = ret_Val
+            Id = m_Id
         End Get
         Set(ByVal Value As Short)
-            ' update instance
             m_Id = Value
         End Set
     End Property
 
     Public ReadOnly Property SQLSTATE() As String
         Get
-            Dim ret_Val As String
-            ' Assign instance
-            ret_Val = mvarSQLSTATE
-            ' Return value
-            SQLSTATE = ret_Val
+            SQLSTATE = mvarSQLSTATE
         End Get
     End Property
 
     Public Property IsolationLevel() As Short
         Get
-            Dim ret_Val As Short
-            ' Assign instance
-            ret_Val = mvarIsolationLevel
-            ' Return value
-            IsolationLevel = ret_Val
+            IsolationLevel = mvarIsolationLevel
         End Get
         Set(ByVal Value As Short)
-            ' update instance
             mvarIsolationLevel = Value
         End Set
     End Property
@@ -85,11 +62,7 @@ Imports System.Runtime.InteropServices
 	''' </summary>
 	Public ReadOnly Property SupportTransactions() As Boolean
 		Get
-            Dim ret_Val As Boolean
-            ' Assign method result to method name
-            ret_Val = True
-            ' Return value
-            SupportTransactions = ret_Val
+            SupportTransactions = True
 		End Get
 	End Property
 

@@ -15,38 +15,26 @@ Private mvarRecordCount As Integer
 
 Public ReadOnly Property FieldCount() As Short
     Get
-        Dim ret_Val As Short
         ' State reports Closed when reading the native state fails, so FieldCount is 0 for a
         ' closed cursor and for one with no recordset.
         If State = GlobDef.dbCursorState.dbCursorStateOpen Then
-            'Assign method result to method name
-            ret_Val = NativeObj.Fields.Count
+            FieldCount = NativeObj.Fields.Count
         Else
-            ret_Val = 0
+            FieldCount = 0
         End If
-        ' Return value
-        FieldCount = ret_Val
     End Get
 End Property
 
 Public ReadOnly Property GetNativeObject() As Object
     Get
-        Dim ret_Val As Object
-        ' Assign instance
-        ret_Val = NativeObj
-        ' Return value
-        GetNativeObject = ret_Val
+        GetNativeObject = NativeObj
     End Get
 End Property
 
 Private mRoot As clsConnection
 Public ReadOnly Property ParentConnection() As clsConnection
     Get
-        Dim ret_Val As clsConnection
-        ' Assign instance
-        ret_Val = mRoot
-        ' Return value
-        ParentConnection = ret_Val
+        ParentConnection = mRoot
     End Get
 End Property
 

@@ -33,16 +33,11 @@ Public Class clsUserProfile
     ''' collection: "Order" gives "AOrder" here and "FOrder" in ForbidingKey.
     ''' </summary>
     Private Function AllowingKey(ByVal ClassName As String) As String
-        Dim key As String
-        key = "A" & ClassName
-        AllowingKey = key
+        AllowingKey = "A" & ClassName
     End Function
 
     Private Function ForbidingKey(ByVal ClassName As String) As String
-        Dim Key As String
-
-        Key = "F" & ClassName
-        ForbidingKey = Key
+        ForbidingKey = "F" & ClassName
     End Function
 
     ''' <summary>
