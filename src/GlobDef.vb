@@ -370,12 +370,11 @@ bye:
    Public Function GetUserName() As String
       Dim lpBuffer As String
       Dim nSize As Integer
-      Dim Ret As Integer
       ' функция возвращает name текущего пользователя в операционной системе
       lpBuffer = New String(Chr(0), 255)
       ' nSize is passed by reference and tells the API the buffer size of 255 characters.
       nSize = 255
-      Ret = API_GetUserName(lpBuffer, nSize)
+      API_GetUserName(lpBuffer, nSize)
       ' The API writes the name followed by a null character into the buffer, and the text up to
       ' the first null is kept. If the call fails, the buffer stays all nulls and the result is an
       ' empty string.

@@ -283,15 +283,8 @@ End Sub
 ''' </summary>
 Public Sub Requery(Optional ByVal ExecuteAsync As Boolean = False, Optional ByRef WithReopen As Boolean = False)
 
-    Dim CursorType, LockType As Integer
-    Dim SQL_Text As String
-
     mvarRecordCount = 0
     If WithReopen Then
-        SQL_Text = SQLCode
-        CursorType = GetNativeObject.CursorType
-        LockType = GetNativeObject.LockType
-
         NativeObj.Close()
 
         NativeObj.Open()

@@ -35,14 +35,11 @@ Imports VB = Microsoft.VisualBasic
                     mRoot(1).BeginTrans()
                     Dim fld As ADODB.Field
                     Dim s As String
-                    Dim ss As String
 
                     s = ""
-                    ss = ""
 
                     For Each fld In crs1.GetNativeObject.Fields 'заполняем список полей таблицы в строку
                         If Len(s) > 0 Then s = s & ","
-                        If Len(ss) > 0 Then ss = ss & ","
                         If fld.Name = IdField(TableName) Then
                             s = s & StartCount
                         ElseIf fld.Name = KeyName Then
@@ -153,7 +150,6 @@ err_:
         'Вернуть список таблиц со связями и ключевым полем таблицы
 
         Dim rs As clsCursor
-        Dim rs2 As clsCursor
         Dim col As colRelations
         Dim rel As clsRelation
 
