@@ -8,7 +8,7 @@ Imports ADODB
 Public Class clsDB
     Private i_DSN As String
     Private i_DBName As String 'имя базы данных
-    Private i_Type As Short = 3
+    Private i_Type As Short = GlobDef.dbTypeLib.dbTypeLibADO
 
     Public InsrtFormatDate As String
     Public WhrFormatDate As String
@@ -230,7 +230,7 @@ ConnectError:
         DBMS_NODE = XmlDoc.DocumentElement.SelectSingleNode(SelectPath)
 
         If TypeName(DBMS_NODE) = "Nothing" Then
-            Err.Raise(-2147221503, , "В файле описаний: " & path & vbCrLf & " нет параметров для СУБД: " & DBMS_Name & "!")
+            Err.Raise(vbObjectError + 1, , "В файле описаний: " & path & vbCrLf & " нет параметров для СУБД: " & DBMS_Name & "!")
             XmlDoc = Nothing
             Exit Sub
         End If
@@ -459,13 +459,13 @@ closeError:
             KeyName = GenerateKeyName(KeyFieldName, IdFieldName, TableName)
         Else
             If Not Long.TryParse(Trim(CurrentId), NumberStyles.Integer, CultureInfo.InvariantCulture, IdValue) Then
-                Err.Raise(-2147221503, , "Некорректный идентификатор записи!")
+                Err.Raise(vbObjectError + 1, , "Некорректный идентификатор записи!")
                 Exit Function
             End If
             c = Me(1).OpenCursor("select " & IdFieldName & " FROM " & TableName & " WHERE " & KeyFieldName & "='" & KeyName & "' AND " & IdFieldName & "<>" & IdValue.ToString(CultureInfo.InvariantCulture), dbCursorType.dbCursorTypeForwardOnly, dbLockType.dbLockTypeReadOnly, 0)
             If c.RecordCount > 0 Then
                 c.CloseCursor()
-                Err.Raise(-2147221503, , "Такой код уже существует!")
+                Err.Raise(vbObjectError + 1, , "Такой код уже существует!")
                 Exit Function
             End If
             c.CloseCursor()

@@ -7,7 +7,7 @@ Option Explicit On
     ''колонка является ключевой
     Public ReadOnly Property KeyColumn() As Boolean
         Get
-            KeyColumn = ((NativeObj.Attributes And 32768) <> 0)
+            KeyColumn = ((NativeObj.Attributes And ADODB.FieldAttributeEnum.adFldKeyColumn) <> 0)
         End Get
     End Property
 
@@ -21,7 +21,7 @@ Option Explicit On
     ''обновляемая?
     Public ReadOnly Property Updatable() As Boolean
         Get
-            Updatable = ((NativeObj.Attributes And 4) <> 0)
+            Updatable = ((NativeObj.Attributes And ADODB.FieldAttributeEnum.adFldUpdatable) <> 0)
         End Get
     End Property
 

@@ -86,7 +86,7 @@ err_:
         If TypeName(crs2) <> "Nothing" Then
             crs2.CloseCursor()
         End If
-        Err.Raise(-2147221503, , "Ошибка при упаковке таблиц!")
+        Err.Raise(vbObjectError + 1, , "Ошибка при упаковке таблиц!")
 
     End Sub
 
@@ -132,7 +132,7 @@ err_:
             mRoot(1).CommitTrans()
         Else
             crs.CloseCursor()
-            Err.Raise(-2147221503, , "Строка с таким ИДом уже существует!")
+            Err.Raise(vbObjectError + 1, , "Строка с таким ИДом уже существует!")
         End If
         crs.CloseCursor()
         Exit Sub
@@ -143,7 +143,7 @@ err_:
         If TypeName(crs) <> "Nothing" Then
             crs.CloseCursor()
         End If
-        Err.Raise(-2147221503, , "Ошибка при смене ида!" & GlobDef.strErrDesc)
+        Err.Raise(vbObjectError + 1, , "Ошибка при смене ида!" & GlobDef.strErrDesc)
     End Sub
 
     Public Function FillRelations(ByVal TableName As String, Optional ByVal ForChange As Boolean = True, Optional ByVal ForChangeId As Boolean = False) As colRelations
@@ -210,7 +210,7 @@ err_:
         If TypeName(rs) <> "Nothing" Then
             rs.CloseCursor()
         End If
-        Err.Raise(-2147221503, , "Ошибка при поиске связей!")
+        Err.Raise(vbObjectError + 1, , "Ошибка при поиске связей!")
     End Function
 
     Public Overloads Function IdField(ByVal TableName As String) As String

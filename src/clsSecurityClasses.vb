@@ -192,7 +192,7 @@ err_:
 
     Public Sub AddNew(ByRef It As clsSecurityClass)
         If Not InUse Then Exit Sub
-        If p_sm.CurrentUserProfile.Group.Status <> "1" Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -230,7 +230,7 @@ err_:
 
     Public Sub AddNewPrivilege(ByRef It As clsPrivilege)
         If Not InUse Then Exit Sub
-        If p_sm.CurrentUserProfile.Group.Status <> "1" Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -269,7 +269,7 @@ err_:
 
     Public Sub Delete(ByVal Id As Integer)
         If Not InUse Then Exit Sub
-        If p_sm.CurrentUserProfile.Group.Status <> "1" Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -291,7 +291,7 @@ err_:
 
     Public Sub Update(ByRef It As clsSecurityClass)
         If Not InUse Then Exit Sub
-        If p_sm.CurrentUserProfile.Group.Status <> "1" Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -315,7 +315,7 @@ err_:
 
     Public Sub UpdatePrivilege(ByRef It As clsPrivilege)
         If Not InUse Then Exit Sub
-        If p_sm.CurrentUserProfile.Group.Status <> "1" Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -349,7 +349,7 @@ err_:
 
     Public Sub DeletePrivilege(ByVal id_privilege As Int32)
         If Not InUse Then Exit Sub
-        If p_sm.CurrentUserProfile.Group.Status <> "1" Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -465,7 +465,7 @@ err_:
     ''r  Изменение таблицы защищаемых классов
     Public Sub AddNewInSecure(ByVal id_or_name As Object)
         If Not InUse Then Exit Sub
-        If p_sm.CurrentUserProfile.Group.Status <> "1" Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -510,7 +510,7 @@ err_:
     Public Sub DeleteIdSecure(ByVal id_or_name As Object, Optional ByVal DeleteAll As Boolean = False)
 
         If Not InUse Then Exit Sub
-        If p_sm.CurrentUserProfile.Group.Status <> "1" Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If

@@ -43,7 +43,7 @@ Public Class clsSecurityManager
     End Property
     Public Function GroupPrivelegesAccessible(ByVal IdGroup As Short, ByVal id_Secure As Short, ByVal basePrivelege As Short) As Short
         On Error GoTo Err_Handler
-        If Me.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If Me.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на получение доступности привелегии группы!")
             Exit Function
         End If
@@ -70,7 +70,7 @@ Err_Handler:
 
     Public Function UserPrivelegesAccessible(ByVal Id As Short, ByVal id_Secure As Short, ByVal basePrivelege As Short) As Short
         On Error GoTo Err_Handler
-        If Me.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If Me.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на получение доступности привелегии группы!")
             Exit Function
         End If
@@ -95,7 +95,7 @@ Err_Handler:
 
     Public Function IdPriveleges(ByVal id_Secure As Short, ByVal basePrivelege As Short) As Short
         On Error GoTo Err_Handler
-        If Me.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If Me.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на получение доступности привелегии группы!")
             Exit Function
         End If
@@ -171,7 +171,7 @@ Err_Handler:
         If Not InUse Then
             Exit Sub
         End If
-        If Me.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If Me.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -219,7 +219,7 @@ Err_Handler:
         If Not InUse Then
             Exit Sub
         End If
-        If Me.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If Me.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -268,7 +268,7 @@ Err_Handler:
         If Not InUse Then
             Exit Sub
         End If
-        If Me.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If Me.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -304,7 +304,7 @@ Err_Handler:
         If Not InUse Then
             Exit Sub
         End If
-        If Me.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If Me.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -336,7 +336,7 @@ Err_Handler:
         If Not InUse Then
             Exit Sub
         End If
-        If Me.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If Me.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -369,7 +369,7 @@ Err_Handler:
         If Not InUse Then
             Exit Sub
         End If
-        If Me.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If Me.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If

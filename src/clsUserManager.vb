@@ -11,7 +11,7 @@ Option Explicit On
         Dim sql_query As String
         Dim cursor As clsCursor
 
-        If p_sm.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -65,7 +65,7 @@ ErrHandler:
         Dim sql_query As String
 
 
-        If p_sm.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на создание новой роли!")
             Exit Sub
         End If
@@ -104,7 +104,7 @@ ErrHandler:
         If Not InUse Then Exit Sub
         Dim sql_prefix As String, sql_suffix As String, sql_query As String
 
-        If p_sm.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -147,7 +147,7 @@ ErrHandler:
 
         If Not InUse Then Exit Sub
 
-        If p_sm.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на изменение роли!")
             Exit Sub
         End If
@@ -209,7 +209,7 @@ ErrHandler:
         If Not InUse Then Exit Sub
         Dim sql_query As String
 
-        If p_sm.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -241,7 +241,7 @@ ErrHandler:
         If Not InUse Then Exit Sub
         Dim sql_query As String
 
-        If p_sm.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на удаление роли!")
             Exit Sub
         End If
@@ -286,7 +286,7 @@ ErrHandler:
         Dim sql_query As String
         Dim cursor As clsCursor
 
-        If p_sm.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -316,7 +316,7 @@ ErrHandler:
         sql_query = "INSERT INTO user_group (id, i_name, status) VALUES ("
         sql_query = sql_query & CType(i_group.Id, String) & ", "
         sql_query = sql_query & "'" & Replace(i_group.Name, "'", "''") & "', "
-        sql_query = sql_query & CStr(2) & ");"
+        sql_query = sql_query & CStr(UserGroupType.secUserDefinedGroup) & ");"
         p_db.Item(1).Execute(sql_query, 0, False)
         Exit Sub
 
@@ -329,7 +329,7 @@ ErrHandler:
         If Not InUse Then Exit Sub
         Dim sql_query As String
 
-        If p_sm.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -341,7 +341,7 @@ ErrHandler:
                 Err.Raise(vbObjectError + 1, , "Не указано новое название группы")
                 Exit Sub
             End If
-            If .Status <> CStr(2) Then
+            If .Status <> CStr(UserGroupType.secUserDefinedGroup) Then
                 Err.Raise(vbObjectError + 1, , "Новый тип группы указан неверно или попытка предоставить группе административные привилегии")
                 Exit Sub
             End If
@@ -366,7 +366,7 @@ ErrHandler:
         If Not InUse Then Exit Sub
         Dim sql_query As String
 
-        If p_sm.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -437,7 +437,7 @@ ErrHandler:
         End If
         Dim sql_query As String
 
-        If p_sm.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             ListRoles = EmptyResultset
             Err.Raise(vbObjectError + 1, , "Нет прав на доступ к справочнику ролей!")
             Exit Function
@@ -480,7 +480,7 @@ ErrHandler:
             Exit Function
         End If
 
-        If p_sm.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на доступ к справочнику!")
             ListGroups = New clsCursor
             Exit Function
@@ -618,7 +618,7 @@ ErrHandler:
             Optional ByVal without_transaction As Boolean = False)
         If Not InUse Then Exit Sub
         Dim sql_query As String
-        If p_sm.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
@@ -650,7 +650,7 @@ ErrHandler:
     Public Sub ExcludeUserFromGroup(ByVal id_user As Short, ByVal id_group As Short)
         If Not InUse Then Exit Sub
         Dim sql_query As String
-        If p_sm.CurrentUserProfile.Group.Status <> CStr(1) Then
+        If p_sm.CurrentUserProfile.Group.Status <> CStr(UserGroupType.secAdministratorGroup) Then
             Err.Raise(vbObjectError + 1, , "Нет прав на запись/редактирование справочника!")
             Exit Sub
         End If
