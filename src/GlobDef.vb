@@ -405,7 +405,7 @@ bye:
       Value = CStr(Value)
       out_string = Nothing
       For i = 1 To Len(Value)
-         c_char = Mid(CStr(Value), i, 1)
+         c_char = Mid(Value, i, 1)
          If c_char = "." Then
             out_string = out_string & ","
          Else
@@ -421,7 +421,7 @@ bye:
       Value = CStr(Value)
       out_string = Nothing
       For i = 1 To Len(Value)
-         c_char = Mid(CStr(Value), i, 1)
+         c_char = Mid(Value, i, 1)
          If c_char = "," Then
             out_string = out_string & "."
          Else

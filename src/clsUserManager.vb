@@ -46,11 +46,11 @@ Option Explicit On
 
         'добавление записи в основную БД
         sql_query = "INSERT INTO sys_user (id, user_name, full_name, id_group) VALUES ("
-        sql_query = sql_query & CType(User.Id, String) & ", "
+        sql_query = sql_query & User.Id & ", "
         sql_query = sql_query & "'" & Replace(User.user_name, "'", "''") & "', "
         sql_query = sql_query & "'" & Replace(User.full_name, "'", "''") & "', "
 
-        If User.id_group <> 0 Then sql_query = sql_query & CType(User.id_group, String) Else sql_query = sql_query & "NULL"
+        If User.id_group <> 0 Then sql_query = sql_query & User.id_group Else sql_query = sql_query & "NULL"
         sql_query = sql_query & ");"
         p_db.Item(1).Execute(sql_query, 0, False)
         Exit Sub
@@ -85,11 +85,11 @@ ErrHandler:
 
         On Error GoTo ErrHandler
         sql_query = "INSERT INTO sys_user_roles (id_user, id_depart, id_group) VALUES ("
-        sql_query = sql_query & CType(UserRole.IdUser, String) & ", "
+        sql_query = sql_query & UserRole.IdUser & ", "
 
         sql_query = sql_query & NumericToNull(UserRole.IdDepart) & ", "
 
-        sql_query = sql_query & CType(UserRole.IdGroup, String) & ")"
+        sql_query = sql_query & UserRole.IdGroup & ")"
 
         p_db.Item(1).Execute(sql_query, 0, False)
         Exit Sub
@@ -126,11 +126,11 @@ ErrHandler:
             .full_name = Trim(.full_name)
             If Len(.full_name) > 0 Then sql_suffix = sql_suffix & ", full_name = '" & Replace(.full_name, "'", "''") & "'"
 
-            If .id_group > 0 Then sql_suffix = sql_suffix & ", id_group = " & CType(.id_group, String) Else sql_suffix = sql_suffix & ", id_group = NULL"
+            If .id_group > 0 Then sql_suffix = sql_suffix & ", id_group = " & .id_group Else sql_suffix = sql_suffix & ", id_group = NULL"
         End With
         If Len(sql_suffix) = 0 Then Exit Sub
 
-        sql_query = sql_prefix & " " & Mid(sql_suffix, 2) & " WHERE id = " & CType(i_user.Id, String) & ";"
+        sql_query = sql_prefix & " " & Mid(sql_suffix, 2) & " WHERE id = " & i_user.Id & ";"
 
         On Error GoTo ErrHandler
         'теперь собственно изменение записи
@@ -178,17 +178,17 @@ ErrHandler:
 
         sql_query = "UPDATE sys_user_roles SET "
         With NewUserRole
-            sql_query = sql_query & "id_user = " & CType(.IdUser, String)
-            sql_query = sql_query & ", id_group = " & CType(.IdGroup, String)
+            sql_query = sql_query & "id_user = " & .IdUser
+            sql_query = sql_query & ", id_group = " & .IdGroup
             sql_query = sql_query & ", id_depart=" & NumericToNull(.IdDepart)
         End With
 
         With OldUserRole
-            sql_query = sql_query & " Where id_user = " & CType(.IdUser, String) & " And id_group = " & CType(.IdGroup, String)
+            sql_query = sql_query & " Where id_user = " & .IdUser & " And id_group = " & .IdGroup
             If .IdDepart = 0 Then
                 sql_query = sql_query & " AND id_depart IS NULL"
             Else
-                sql_query = sql_query & " AND id_depart=" & CType(.IdDepart, String)
+                sql_query = sql_query & " AND id_depart=" & .IdDepart
             End If
         End With
 
@@ -266,7 +266,7 @@ ErrHandler:
             If .IdDepart = 0 Then
                 sql_query = sql_query & " AND id_depart IS NULL"
             Else
-                sql_query = sql_query & " AND id_depart=" & CType(.IdDepart, String)
+                sql_query = sql_query & " AND id_depart=" & .IdDepart
             End If
 
         End With
@@ -314,7 +314,7 @@ ErrHandler:
 
         'добавление записи в основную БД
         sql_query = "INSERT INTO user_group (id, i_name, status) VALUES ("
-        sql_query = sql_query & CType(i_group.Id, String) & ", "
+        sql_query = sql_query & i_group.Id & ", "
         sql_query = sql_query & "'" & Replace(i_group.Name, "'", "''") & "', "
         sql_query = sql_query & CStr(UserGroupType.secUserDefinedGroup) & ");"
         p_db.Item(1).Execute(sql_query, 0, False)
@@ -409,7 +409,7 @@ ErrHandler:
             If id_group = 0 Then
                 sql_query = sql_query & "WHERE  id_group IS NULL"
             Else
-                sql_query = sql_query & "WHERE id_group = " & CType(id_group, String)
+                sql_query = sql_query & "WHERE id_group = " & id_group
             End If
             If Len(FilterString) > 0 Then sql_query = sql_query & " AND " & FilterString
         End If
@@ -490,7 +490,7 @@ ErrHandler:
         sql_query = "SELECT id, id as id_group, i_name AS name, status as key_name, 0 as id_parent " _
                 & "FROM user_group "
 
-        If Status > 0 Then add_where = add_where & " AND status = " & CType(Status, String)
+        If Status > 0 Then add_where = add_where & " AND status = " & Status
         If Len(FilterString) > 0 Then add_where = add_where & " AND " & FilterString
         If Len(add_where) > 0 Then
             add_where = Mid(add_where, 5)
@@ -636,7 +636,7 @@ ErrHandler:
         p_db.Item(1).Execute(sql_query, 0, False)
         sql_query = "DELETE FROM user_rights WHERE id_user = " & CStr(id_user) & ";"
         p_db.Item(1).Execute(sql_query, 0, False)
-        sql_query = "INSERT INTO user_rights SELECT " & CType(id_user, String) & " as id_user, id_privilege as id_privilege FROM group_rights WHERE id_group=" & CStr(id_group) & ";"
+        sql_query = "INSERT INTO user_rights SELECT " & id_user & " as id_user, id_privilege as id_privilege FROM group_rights WHERE id_group=" & CStr(id_group) & ";"
         p_db.Item(1).Execute(sql_query, 0, False)
         If Not without_transaction Then p_db.Item(1).CommitTrans()
         Exit Sub
