@@ -457,7 +457,7 @@ bye:
       RoundToBottom = Int((10 ^ Precision) * Value) / (10 ^ Precision)
    End Function
    Public Function SqlConvertFunction(ByVal Exp As String, ByVal srcDataType As dbColumnType, ByVal trgDataType As dbColumnType, ByRef DB As clsDB, Optional ByVal strFormat As String = Nothing) As String
-      Dim TextStr As String
+      Dim SqlType As String
 
       ' Conversion between character and date types uses the provider's own constructors. Every
       ' other pair is cast to a fixed SQL type chosen by the target type alone.
@@ -470,19 +470,19 @@ bye:
       Else
          Select Case trgDataType
             Case dbColumnType.dbColumnTypeChar, dbColumnType.dbColumnTypeVarChar
-               TextStr = "VARCHAR(25)"
+               SqlType = "VARCHAR(25)"
             Case dbColumnType.dbColumnTypeNumeric, _
                  dbColumnType.dbColumnTypeReal, _
                  dbColumnType.dbColumnTypeDoublePrecision
-               TextStr = "NUMERIC(18,4)"
+               SqlType = "NUMERIC(18,4)"
             Case dbColumnType.dbColumnTypeInteger, _
                  dbColumnType.dbColumnTypeSmallInt
-               TextStr = "INTEGER"
+               SqlType = "INTEGER"
             Case Else
                ' Bit, date, binary, BLOB and wide character targets all fall back to VARCHAR(15).
-               TextStr = "VARCHAR(15)"
+               SqlType = "VARCHAR(15)"
          End Select
-         SqlConvertFunction = DB.SqlConvertAll.Construct(Exp, TextStr, strFormat)
+         SqlConvertFunction = DB.SqlConvertAll.Construct(Exp, SqlType, strFormat)
       End If
    End Function
    Public Function StringToNull(ByVal strValue As String) As String

@@ -82,7 +82,7 @@ End Property
 
 Public ReadOnly Property RecordCount() As Integer
     Get
-        Dim RecNumber, Further As Integer
+        Dim RecNumber, RowCount As Integer
 
         ' EOF and BOF together mean an empty result. This check runs before the cache, so an
         ' empty cursor always returns 0.
@@ -111,24 +111,24 @@ Public ReadOnly Property RecordCount() As Integer
                 AbsolutePosition = RecNumber
             End If
         End If
-        Further = NativeObj.RecordCount
+        RowCount = NativeObj.RecordCount
         ' If the count is still unknown, the rows are counted by walking from the first to
-        ' EOF. For example, 3 rows take 3 MoveNext calls, so Further is 3. When no positive
+        ' EOF. For example, 3 rows take 3 MoveNext calls, so RowCount is 3. When no positive
         ' position was saved, the cursor is left at EOF.
-        If Further < 0 Then
-            Further = 0
+        If RowCount < 0 Then
+            RowCount = 0
             NativeObj.MoveFirst()
             While Not NativeObj.EOF
                 NativeObj.MoveNext()
-                Further = Further + 1
+                RowCount = RowCount + 1
             End While
             If RecNumber > 0 Then
                 AbsolutePosition = RecNumber
             End If
         End If
-        mvarRecordCount = Further
+        mvarRecordCount = RowCount
 
-        RecordCount = Further
+        RecordCount = RowCount
 
     End Get
 End Property

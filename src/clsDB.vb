@@ -251,10 +251,10 @@ ConnectError:
         Node1 = DBMS_NODE.SelectSingleNode("./ConcatOperator")
         Me.ConcatOperator = Node1.InnerText
 
-        Dim Node1Two As XmlNode
+        Dim ConvertNode As XmlNode
         Dim Function_Node As XmlNode
-        Node1Two = DBMS_NODE.SelectSingleNode("./SqlConvertDateToChar")
-        For Each Function_Node In Node1Two.ChildNodes
+        ConvertNode = DBMS_NODE.SelectSingleNode("./SqlConvertDateToChar")
+        For Each Function_Node In ConvertNode.ChildNodes
             With SqlConvertDateToChar
                 If Function_Node.LocalName = "Name" Then
                     If Len(Trim(Function_Node.InnerText)) = 0 Then
@@ -302,8 +302,8 @@ ConnectError:
             End With
         Next
 
-        Node1Two = DBMS_NODE.SelectSingleNode("./SqlConvertCharToDate")
-        For Each Function_Node In Node1Two.ChildNodes
+        ConvertNode = DBMS_NODE.SelectSingleNode("./SqlConvertCharToDate")
+        For Each Function_Node In ConvertNode.ChildNodes
             With SqlConvertCharToDate
                 If Function_Node.LocalName = "Name" Then
                     If Len(Trim(Function_Node.InnerText)) = 0 Then
@@ -351,8 +351,8 @@ ConnectError:
             End With
         Next
 
-        Node1Two = DBMS_NODE.SelectSingleNode("./SqlConvertAll")
-        For Each Function_Node In Node1Two.ChildNodes
+        ConvertNode = DBMS_NODE.SelectSingleNode("./SqlConvertAll")
+        For Each Function_Node In ConvertNode.ChildNodes
             With SqlConvertAll
                 If Function_Node.LocalName = "Name" Then
                     If Len(Trim(Function_Node.InnerText)) = 0 Then
