@@ -1,6 +1,6 @@
 Option Explicit On
 
-Imports GlobDef
+Imports DbServicesAdo.GlobDef
 <System.Runtime.InteropServices.ProgId("clsSecurityManager_NET.clsSecurityManager")> _
 Public Class clsSecurityManager
     Private p_user_profile As clsUserProfile
