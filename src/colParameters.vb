@@ -1,5 +1,5 @@
 ''' <summary>
-''' Holds clsParameter objects: Add stores a new instance filled by copyTo, never the one passed in.
+''' Holds clsParameter objects: Add stores a new instance filled by CopyTo, never the one passed in.
 ''' </summary>
 Public Class colParameters
     Implements System.Collections.IEnumerable
@@ -69,7 +69,7 @@ EmptyResultHandler:
 
         newObj = New clsParameter
 
-        Item.copyTo(newObj)
+        Item.CopyTo(newObj)
         mCol.Add(newObj)
 
     End Sub

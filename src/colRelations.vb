@@ -1,5 +1,5 @@
 ''' <summary>
-''' Works like colParameters but for clsRelation: Add stores a new instance filled by copyTo.
+''' Works like colParameters but for clsRelation: Add stores a new instance filled by CopyTo.
 ''' </summary>
 <System.Runtime.InteropServices.ProgId("colRelations_NET.colRelations")> _
 Public Class colRelations
@@ -66,7 +66,7 @@ EmptyResultHandler:
 
         For Each newObj In mCol
             If newObj.RelationField = Item.RelationField Then
-                Item.copyTo(newObj)
+                Item.CopyTo(newObj)
                 Exit Sub
             End If
         Next
@@ -86,7 +86,7 @@ EmptyResultHandler:
 
         newObj = New clsRelation
 
-        Item.copyTo(newObj)
+        Item.CopyTo(newObj)
         mCol.Add(newObj)
 
     End Sub
